@@ -8,6 +8,12 @@ Public Class TORTERIOPoint
     X = tx
     Y = ty
   End Sub
+  ''' <summary>
+  ''' Z is dropped.
+  ''' </summary>
+  Public Sub New(ByVal tx As Double, ByVal ty As Double, ByVal tz As Double)
+    Me.New(tx, ty)
+  End Sub
   Public Sub New(ByVal pnt As Autodesk.AutoCAD.Geometry.Point2d)
     X = pnt.X
     Y = pnt.Y
