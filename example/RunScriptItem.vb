@@ -13,6 +13,7 @@ Module RunScriptItem
       Console.WriteLine("usage: RunScriptItem.exe DRAWING ITEMCLASS [Property=Value ...]")
       Return 2
     End If
+    Console.OutputEncoding = New Text.UTF8Encoding(False)
     Dim doc As Document = Application.DocumentManager.Open(args(0), False)
     Dim item = CType(Activator.CreateInstance(GetType(CBoxBase).Assembly.GetType("TORTERIO.CBox." & args(1), True)), CBoxBase)
     For Each setting In args.Skip(2)

@@ -51,7 +51,7 @@ Namespace Global
                                       ByVal db As Database, ByVal ta As Transaction) As ObjectId
       Dim table As SymbolTable = ta.GetObject(tableOf(db), OpenMode.ForRead)
       If Not table.Has(recordName) AndAlso bFromTemplate Then
-        Dim templatePath As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(CBoxToolsCAD).Assembly.Location), TemplateFileName)
+        Dim templatePath As String = IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(CBoxToolsCAD).Assembly.CodeBase).LocalPath), TemplateFileName)
         Using templateDb As New Database(False, True)
           templateDb.ReadDwgFile(templatePath, IO.FileShare.Read, True, "")
           Using templateTa As Transaction = templateDb.TransactionManager.StartTransaction
