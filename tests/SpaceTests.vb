@@ -30,15 +30,15 @@ Public Class SpaceTests
     Dim d = Dyn(labels(0))
     Assert.Equal({-0.4, -0.16}, {d("Position2 X"), d("Position2 Y")})
     Assert.Equal(labels(0).DynamicBlockReferencePropertyCollection.Cast(Of DynamicBlockReferenceProperty).Last.GetAllowedValues()(2), d("Sichtbarkeit"))
-    ' only the tag of another definition is left
-    Assert.Equal("TUERNUMMER", ModelSpace(doc).OfType(Of MultiViewBlockReference).Select(Function(m) CType(Read(m.StyleId), MultiViewBlockDefinition).Name).Single)
+    ' the tag of another definition and the one anchored to nothing are left
+    Assert.Equal({"TUERNUMMER", "RAUM"}, ModelSpace(doc).OfType(Of MultiViewBlockReference).Select(Function(m) CType(Read(m.StyleId), MultiViewBlockDefinition).Name))
   End Sub
 
   <Fact> Sub LabelsEachSpaceInsideItWithoutTags()
     Dim doc = OpenDrawing("rooms"), out As String = Nothing
     Assert.True(Run(Item(gen:=False), doc, out), out)
     AssertRingPolylines(doc)
-    Assert.Equal(3, ModelSpace(doc).OfType(Of MultiViewBlockReference).Count)
+    Assert.Equal(4, ModelSpace(doc).OfType(Of MultiViewBlockReference).Count)
     Dim labels = ModelSpace(doc).OfType(Of BlockReference).ToList
     Assert.Equal({"ARRAEINF-B-------0-- (8,22.5) 0 R-NAME=Büro;R-FLAECHE=23.456;R-UMFANG=20.2", "ARRAEINF-B-------0-- (35,1) 0 R-NAME=Flur;R-FLAECHE=36;R-UMFANG=40"},
                  labels.Select(AddressOf Label))
@@ -50,6 +50,6 @@ Public Class SpaceTests
     AssertRingPolylines(doc)
     Assert.Contains("Blockdefinition nicht verfügbar(NOPE)", out)
     Assert.Empty(ModelSpace(doc).OfType(Of BlockReference))
-    Assert.Single(ModelSpace(doc).OfType(Of MultiViewBlockReference))
+    Assert.Equal(2, ModelSpace(doc).OfType(Of MultiViewBlockReference).Count)
   End Sub
 End Class
