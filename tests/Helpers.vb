@@ -5,8 +5,10 @@ Imports Autodesk.AutoCAD.DatabaseServices
 
 ''' <summary>Opens the test drawings as the host does and reads back what a run left.</summary>
 Module Helpers
-  ''' <summary>A copy of tests/data/NAME.dwt, opened as the active document.</summary>
+  ''' <summary>A copy of tests/data/NAME.dwt, opened as the active document; texts and numbers in English.</summary>
   Function OpenDrawing(name As String) As Document
+    Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("en-US")
+    Globalization.CultureInfo.CurrentUICulture = Globalization.CultureInfo.CurrentCulture
     Dim copy = IO.Path.GetTempFileName
     IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", name & ".dwt"), copy, True)
     Return Application.DocumentManager.Open(copy, False)
