@@ -26,8 +26,9 @@ Module RunScriptItem
       prop.SetValue(item, prop.Converter.ConvertFromInvariantString(setting.Substring(k + 1)))
     Next
     Console.WriteLine("Group: " & item.AcScriptItemGroupName)
-    Console.WriteLine("Item: " & item.AcScriptItemName_DISPLAY)
+    Console.WriteLine("Item: " & item.AcScriptItemName_DISPLAY & " (" & item.AcScriptItemName & ")")
     Console.WriteLine("Description: " & item.AcScriptItemDescription)
+    Console.WriteLine("Long description: " & item.AcScriptItemDescriptionsLong)
     Console.WriteLine("Missing base software: " & item.missingBaseSoftwareName)
     Dim ok = item.initAssembly(IO.Path.GetDirectoryName(GetType(CBoxBase).Assembly.Location)) AndAlso item.executeFunction(doc)
     Console.WriteLine()

@@ -16,7 +16,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
   Public Enum OpenMode
     ForRead
     ForWrite
-    ForNotify
   End Enum
 
   Public Enum DwgVersion
