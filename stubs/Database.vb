@@ -88,6 +88,18 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Sub
   End Class
 
+  Friend Module Erasure
+    ''' <summary>The objects that are not erased.</summary>
+    <System.Runtime.CompilerServices.Extension()> Friend Function Live(Of T As DBObject)(items As IEnumerable(Of T)) As IEnumerable(Of T)
+      Return items.Where(Function(o) Not o.IsErased)
+    End Function
+
+    ''' <summary>Their ids as they are now, so that a walk over them may append and erase.</summary>
+    <System.Runtime.CompilerServices.Extension()> Friend Function LiveIds(Of T As DBObject)(items As IEnumerable(Of T)) As IEnumerator
+      Return items.Live.Select(Function(o) o.Id).ToList.GetEnumerator
+    End Function
+  End Module
+
   Public MustInherit Class SymbolTable
     Inherits DBObject
     Implements IEnumerable
@@ -109,7 +121,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
       Return Db.Register(record)
     End Function
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-      Return Records.Where(Function(r) Not r.IsErased).Select(Function(r) r.Id).ToList.GetEnumerator
+      Return Records.LiveIds
     End Function
   End Class
 
@@ -154,7 +166,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
       Return entity.Id
     End Function
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-      Return Entities.Where(Function(e) Not e.IsErased).Select(Function(e) e.Id).ToList.GetEnumerator
+      Return Entities.LiveIds
     End Function
   End Class
 
@@ -235,7 +247,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
       Dim block = TryCast(rec, BlockTableRecord)
       If block IsNot Nothing Then
         CType(copy, BlockTableRecord).DynDefs.AddRange(block.DynDefs)
-        For Each e In block.Entities.Where(Function(x) Not x.IsErased)
+        For Each e In block.Entities.Live
           Dim c = e.Copy
           c.Remap(Me)
           CType(copy, BlockTableRecord).AppendEntity(c)

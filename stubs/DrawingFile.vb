@@ -58,16 +58,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Function Write(db As Database) As String()
       Dim out As New List(Of String)
-      For Each r In db.Layers.Records.Where(Function(x) Not x.IsErased)
+      For Each r In db.Layers.Records.Live
         out.Add("Layer | name=" & r.Name)
       Next
-      For Each r In db.Styles.Records.Where(Function(x) Not x.IsErased)
+      For Each r In db.Styles.Records.Live
         out.Add("TextStyle | name=" & r.Name)
       Next
       Dim ms = CType(db.Blocks.Find(BlockTableRecord.ModelSpace), BlockTableRecord)
       Dim anchored = ms.Entities.OfType(Of MultiViewBlockReference).Where(Function(m) m.AnchorId.IsValid AndAlso Not m.IsErased).
         Select(Function(m) CType(m.AnchorId.Obj, AnchorExtendedTagToEntity).ReferencedEntityId.Obj).ToList
-      For Each b In db.Blocks.Records.OfType(Of BlockTableRecord).Where(Function(x) Not x.IsErased AndAlso x IsNot ms)
+      For Each b In db.Blocks.Records.OfType(Of BlockTableRecord).Live.Where(Function(x) x IsNot ms)
         out.Add("Block | name=" & b.Name)
         For Each d In b.DynDefs
           out.Add("Dyn | name=" & d.Name & " | value=" & V(d.Value) & " | allowed=" & String.Join(";", d.Allowed.Select(AddressOf V)))
@@ -80,7 +80,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Function
 
     Private Sub WriteEntities(block As BlockTableRecord, anchored As List(Of DBObject), out As List(Of String))
-      For Each e In block.Entities.Where(Function(x) Not x.IsErased)
+      For Each e In block.Entities.Live
         Dim psets = PropertyDataServices.GetPropertySets(e)
         Dim line As String
         Dim subs As New List(Of String)
@@ -105,7 +105,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim br = CType(e, BlockReference)
             Dim s = br.ScaleFactors
             line = "Insert | block=" & Name(br.BlockTableRecord) & " | at=" & P(br.Position) & " | rot=" & N(br.Rotation) & " | scale=" & N(s.X) & "," & N(s.Y) & "," & N(s.Z)
-            For Each a In br.AttributeCollection.Items.Where(Function(x) Not x.IsErased)
+            For Each a In br.AttributeCollection.Items.Live
               subs.Add("Att | tag=" & a.Tag & " | text=" & a.TextString & " | style=" & Name(a.TextStyleId) & " | at=" & P(a.Position))
             Next
             For Each kv In br.DynValues

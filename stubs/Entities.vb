@@ -133,7 +133,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
       Return attribute.Id
     End Function
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-      Return Items.Where(Function(a) Not a.IsErased).Select(Function(a) a.Id).ToList.GetEnumerator
+      Return Items.LiveIds
     End Function
   End Class
 
@@ -185,7 +185,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     ''' <summary>The block's entities, placed as this reference places them.</summary>
     Public Overrides Sub Explode(entitySet As DBObjectCollection)
       Dim m = BlockTransform
-      For Each e In Block.Entities.Where(Function(x) Not x.IsErased)
+      For Each e In Block.Entities.Live
         Dim c = e.Copy
         c.TransformBy(m)
         entitySet.Add(c)
