@@ -180,7 +180,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                 Try
 
                     For Each tmpID As ObjectId In ms
-                        Dim ent As Entity = myTA.GetObject(tmpID, OpenMode.ForWrite)
+                        Dim ent As Entity = myTA.GetObject(tmpID, OpenMode.ForWrite, False, True)
 
                         If TypeOf ent Is AECArch.Door Then
                             Dim ArchDoor As AECArch.Door = ent
@@ -331,7 +331,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
 
                                 Next
                             Else
-                                TORTERIOTools.TORTERIOMessaging.MessageAdd("Block nicht gefunden: " + pDoorBlockName, "", Nothing, MsgTypes.Alert OrElse MsgTypes.Log OrElse MsgTypes.MessageBox, False, Nothing)
+                                TORTERIOTools.TORTERIOMessaging.MessageAdd("Block nicht gefunden: " + pDoorBlockName, "", Nothing, MsgTypes.Alert Or MsgTypes.Log Or MsgTypes.MessageBox, False, Nothing)
                             End If
 
                         ElseIf TypeOf ent Is AECArch.Window Then
@@ -448,7 +448,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                     End If
                                 Next
                             Else
-                                TORTERIOTools.TORTERIOMessaging.MessageAdd("Block nicht gefunden: " + pWindowBlockName, "", Nothing, MsgTypes.Alert OrElse MsgTypes.Log OrElse MsgTypes.MessageBox, False, Nothing)
+                                TORTERIOTools.TORTERIOMessaging.MessageAdd("Block nicht gefunden: " + pWindowBlockName, "", Nothing, MsgTypes.Alert Or MsgTypes.Log Or MsgTypes.MessageBox, False, Nothing)
                             End If
                         End If
                     Next
@@ -459,9 +459,9 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                     erg = True
                 Catch ex As Exception
                     If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Ausführung von 'executeFunction'", ex, MsgTypes.Alert OrElse MsgTypes.Log OrElse MsgTypes.MessageBox, False)
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Ausführung von 'executeFunction'", ex, MsgTypes.Alert Or MsgTypes.Log Or MsgTypes.MessageBox, False)
                     Else
-                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error while 'executeFunction'", ex, MsgTypes.Alert OrElse MsgTypes.Log OrElse MsgTypes.MessageBox, False)
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error while 'executeFunction'", ex, MsgTypes.Alert Or MsgTypes.Log Or MsgTypes.MessageBox, False)
                     End If
                     erg = False
                 End Try

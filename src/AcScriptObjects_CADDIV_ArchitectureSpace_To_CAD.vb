@@ -167,7 +167,7 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
             ' are not touched.
             For Each ID As ObjectId In BTR_MS
 
-                Dim ent As Autodesk.AutoCAD.DatabaseServices.Entity = CType(AcTA.GetObject(ID, OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.Entity)
+                Dim ent As Autodesk.AutoCAD.DatabaseServices.Entity = CType(AcTA.GetObject(ID, OpenMode.ForWrite, False, True), Autodesk.AutoCAD.DatabaseServices.Entity)
 
                 'Architecture Space --> Block + Polylinie
                 If TypeOf ent Is Autodesk.Aec.Arch.DatabaseServices.Space Then
@@ -186,13 +186,13 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                         ' Vertex 0 is the start of segment 0 and carries its bulge. Without it the
                         ' first arc would be drawn straight.
                         RaumPoly.AddVertexAt(0, ring.Segments.Item(0).StartPoint, ring.Segments.Item(0).Bulge, 0.0, 0.0)
-                        For z = 0 To ring.SegmentCount - 1
+                        For z = 0 To ring.SegmentCount - 2
                             ' Each later vertex sits at the end of segment z and carries the bulge
                             ' of the following segment, because a polyline bulge shapes the
-                            ' segment that starts at its vertex. The last vertex wraps to segment
-                            ' 0's bulge. With 4 segments this gives 5 vertices, and the last one
-                            ' lands on the start point of a closed ring.
-                            RaumPoly.AddVertexAt(z + 1, ring.Segments.Item(z).EndPoint, ring.Segments.Item(If(z < ring.SegmentCount - 1, z + 1, 0)).Bulge, 0.0, 0.0)
+                            ' segment that starts at its vertex. The last segment ends on the
+                            ' start point, so it gets no vertex: Closed draws it with the bulge of
+                            ' the last vertex. With 4 segments this gives 4 vertices.
+                            RaumPoly.AddVertexAt(z + 1, ring.Segments.Item(z).EndPoint, ring.Segments.Item(z + 1).Bulge, 0.0, 0.0)
                         Next
                         RaumPoly.LayerId = PolylinieLayer
                         RaumPoly.Closed = True
@@ -272,7 +272,7 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                             If TypeOf AcTA.GetObject(Raum.AnchorId, OpenMode.ForWrite) Is Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity Then
                                 Dim anchor As Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity = _
                                     CType(AcTA.GetObject(Raum.AnchorId, OpenMode.ForWrite), Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity)
-                                Dim anchTarg As Autodesk.AutoCAD.DatabaseServices.Entity = CType(AcTA.GetObject(anchor.ReferencedEntityId, OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.Entity)
+                                Dim anchTarg As Autodesk.AutoCAD.DatabaseServices.Entity = CType(AcTA.GetObject(anchor.ReferencedEntityId, OpenMode.ForWrite, False, True), Autodesk.AutoCAD.DatabaseServices.Entity)
                                 anchTarg = anchTarg
 
 
@@ -326,17 +326,15 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                                                     ' Values come from the entity the tag is anchored
                                                     ' to, not from the tag.
                                                     Dim EntPropVal As String = GetValueFromPropertySetByName(PropertyName, anchTarg, AcTA)
-                                                    If AttName.ToUpper = "R-FLAECHE" Then
+                                                    If AttName.ToUpper = "R-FLAECHE" AndAlso IsNumeric(EntPropVal) Then
                                                         ' Turns an area of 23.456 into "23.46m2". The parse
-                                                        ' and the format both follow the current culture,
-                                                        ' and an empty or non-numeric value throws and
-                                                        ' aborts the whole run.
+                                                        ' and the format both follow the current culture;
+                                                        ' an empty or non-numeric value is written as it is.
                                                         EntPropVal = CType(EntPropVal, Double).ToString("0.00") & "m2"
                                                     End If
-                                                    If AttName.ToUpper = "R-UMFANG" Then
+                                                    If AttName.ToUpper = "R-UMFANG" AndAlso IsNumeric(EntPropVal) Then
                                                         ' Same culture-dependent parse as the area, giving
-                                                        ' for example "41.20m". An empty value aborts the
-                                                        ' run.
+                                                        ' for example "41.20m".
                                                         EntPropVal = CType(EntPropVal, Double).ToString("0.00") & "m"
                                                     End If
                                                     EntPropVal = EntPropVal
@@ -346,14 +344,12 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                                         End If
 
 
+                                        ' The tag is erased only once its label is placed.
+                                        Raum.Erase()
+
                                     Else
                                         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Blockdefinition nicht verfügbar(" & pBlockName & ")", "AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Error, False, Nothing)
                                     End If
-
-                                    ' The tag is erased even when the label block definition was
-                                    ' missing and no label was placed; only the message above
-                                    ' records that.
-                                    Raum.Erase()
 
                                 End If
                             End If

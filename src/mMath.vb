@@ -189,11 +189,12 @@ Module mMath
       Angle2 = AngleFromXAxis(OuterPoly(MinA), OuterPoly(CountUp(MinA, OuterPoly.Count)))
       Angle3 = AngleFromXAxis(InnerPoly(MinI), InnerPoly(CountDown(MinI, InnerPoly.Count)))
       Angle4 = AngleFromXAxis(InnerPoly(MinI), InnerPoly(CountUp(MinI, InnerPoly.Count)))
-      Angx = Math.Abs(Angle1 - Angle3)
-      Angy = Math.Abs(Angle2 - Angle4)
-      Angx2 = Math.Abs(Angle1 - Angle4)
-      Angy2 = Math.Abs(Angle2 - Angle3)
-      ' When the neighbour directions match more closely unswapped, the inner ring is reversed and
+      Angx = Math.PI - Math.Abs(Math.PI - Math.Abs(Angle1 - Angle3))
+      Angy = Math.PI - Math.Abs(Math.PI - Math.Abs(Angle2 - Angle4))
+      Angx2 = Math.PI - Math.Abs(Math.PI - Math.Abs(Angle1 - Angle4))
+      Angy2 = Math.PI - Math.Abs(Math.PI - Math.Abs(Angle2 - Angle3))
+      ' Each difference is taken the short way round, so 0.01 and 2π - 0.01 lie 0.02 apart. When
+      ' the neighbour directions match more closely unswapped, the inner ring is reversed and
       ' MinI remapped: 0 of 3 becomes 2, 1 stays 1.
       If Angx + Angy < Angx2 + Angy2 Then
         Dim tpc As Point3dCollection

@@ -144,6 +144,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
   Public Class LayerTableRecord
     Inherits SymbolTableRecord
+    Public Property IsLocked As Boolean
   End Class
 
   Public Class TextStyleTableRecord
@@ -289,6 +290,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
       If Not id.IsValid Then Throw New Runtime.Exception("eNullObjectId")
       If id.Obj.IsErased AndAlso Not openErased Then Throw New Runtime.Exception("eWasErased")
+      Dim layer = If(TypeOf id.Obj Is Entity, TryCast(CType(id.Obj, Entity).LayerId.Obj, LayerTableRecord), Nothing)
+      If mode = OpenMode.ForWrite AndAlso layer IsNot Nothing AndAlso layer.IsLocked AndAlso Not forceOpenOnLockedLayer Then Throw New Runtime.Exception("eOnLockedLayer")
       If mode = OpenMode.ForWrite Then id.Obj.Writable = True
       Return id.Obj
     End Function

@@ -59,7 +59,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Function Write(db As Database) As String()
       Dim out As New List(Of String)
       For Each r In db.Layers.Records.Live
-        out.Add("Layer | name=" & r.Name)
+        out.Add("Layer | name=" & r.Name & If(CType(r, LayerTableRecord).IsLocked, " | locked=1", ""))
       Next
       For Each r In db.Styles.Records.Live
         out.Add("TextStyle | name=" & r.Name)
@@ -172,7 +172,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Dim e As Entity = Nothing
         Select Case kind
           Case "Layer"
-            Rec(Of LayerTableRecord)(db.Layers, f("name"))
+            CType(Rec(Of LayerTableRecord)(db.Layers, f("name")).Obj, LayerTableRecord).IsLocked = fld("locked", "0") = "1"
           Case "TextStyle"
             Rec(Of TextStyleTableRecord)(db.Styles, f("name"))
           Case "Block"
