@@ -173,10 +173,10 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                 ' the caller without the message below.
                 Dim ms = getModelSpace(myTA, AcadDoc.Database, OpenMode.ForWrite)
                 ' Layer anlegen
-                Dim lyDoorPoly As ObjectId = CBoxToolsCAD.createLayer(myTA, AcadDoc.Database, pWindowPolyLayerName, False)
-                Dim lyDoorBlock As ObjectId = CBoxToolsCAD.createLayer(myTA, AcadDoc.Database, pWindowBlockLayerName, False)
-                Dim lyOpeningPoly As ObjectId = CBoxToolsCAD.createLayer(myTA, AcadDoc.Database, pDoorPolyLayerName, False)
-                Dim lyOpeningBlock As ObjectId = CBoxToolsCAD.createLayer(myTA, AcadDoc.Database, pDoorBlockLayerName, False)
+                Dim lyWindowPoly As ObjectId = CBoxToolsCAD.createLayer(myTA, AcadDoc.Database, pWindowPolyLayerName, False)
+                Dim lyWindowBlock As ObjectId = CBoxToolsCAD.createLayer(myTA, AcadDoc.Database, pWindowBlockLayerName, False)
+                Dim lyDoorPoly As ObjectId = CBoxToolsCAD.createLayer(myTA, AcadDoc.Database, pDoorPolyLayerName, False)
+                Dim lyDoorBlock As ObjectId = CBoxToolsCAD.createLayer(myTA, AcadDoc.Database, pDoorBlockLayerName, False)
                 Try
 
                     For Each tmpID As ObjectId In ms
@@ -213,7 +213,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                             Door.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(2)), 0, 0, 0)
                             Door.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(3)), 0, 0, 0)
                             Door.Closed = True
-                            Door.LayerId = lyOpeningPoly
+                            Door.LayerId = lyDoorPoly
                             ms.AppendEntity(Door)
                             myTA.AddNewlyCreatedDBObject(Door, True)
 
@@ -225,7 +225,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                             ' this opening, and the missing block name is reported.
                             If blockId.IsValid Then
                                 SymbolId = BlockRefInsert(myTA, ms, pDoorBlockName, TORTERIOPntToP3D(PL.GetAnnPnt),
-                                                      lyOpeningBlock, New Scale3d(1.0, 1.0, 1.0), 0.0)
+                                                      lyDoorBlock, New Scale3d(1.0, 1.0, 1.0), 0.0)
                                 Dim br As BlockReference = myTA.GetObject(SymbolId, OpenMode.ForWrite)
                                 ' Every attribute is blanked first, so one the mapping does not
                                 ' reach ends up empty instead of keeping the block's default text.
@@ -355,7 +355,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                             tmpCadPoly.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(2)), 0, 0, 0)
                             tmpCadPoly.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(3)), 0, 0, 0)
                             tmpCadPoly.Closed = True
-                            tmpCadPoly.LayerId = lyDoorPoly
+                            tmpCadPoly.LayerId = lyWindowPoly
                             ms.AppendEntity(tmpCadPoly)
                             myTA.AddNewlyCreatedDBObject(tmpCadPoly, True)
 
@@ -364,7 +364,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                             Dim tmpSymbolID As ObjectId
                             If tmpBlockId.IsValid Then
                                 tmpSymbolID = BlockRefInsert(myTA, ms, pWindowBlockName, TORTERIOPntToP3D(PL.GetAnnPnt),
-                                                      lyDoorBlock, New Scale3d(1.0, 1.0, 1.0), 0.0)
+                                                      lyWindowBlock, New Scale3d(1.0, 1.0, 1.0), 0.0)
                                 Dim br As BlockReference = myTA.GetObject(tmpSymbolID, OpenMode.ForWrite)
                                 For Each attId As Object In br.AttributeCollection
                                     Dim tmpAttObjId As ObjectId = If(attId Is Nothing, Nothing, DirectCast(attId, ObjectId))
