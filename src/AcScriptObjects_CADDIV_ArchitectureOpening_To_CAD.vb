@@ -61,9 +61,9 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
     Public Overrides ReadOnly Property AcScriptItemDescription As String
         Get
             If Not CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                Return String.Concat(Me.AcScriptItemGroupName, ": ") + vbCrLf + String.Concat("Converts Architectureopenings(Door-Window) to Polyline + Block")
+                Return Me.AcScriptItemGroupName & ": " & vbCrLf & "Converts Architectureopenings(Door-Window) to Polyline + Block"
             End If
-            Return String.Concat(Me.AcScriptItemGroupName, ": ") + vbCrLf + String.Concat("Wandelt Architecture Öffnungen(Tür-Fenster) in Polylinie + Block")
+            Return Me.AcScriptItemGroupName & ": " & vbCrLf & "Wandelt Architecture Öffnungen(Tür-Fenster) in Polylinie + Block"
         End Get
     End Property
     Public Overrides ReadOnly Property AcScriptItemGroupName As String
@@ -229,9 +229,8 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                 Dim br As BlockReference = myTA.GetObject(SymbolId, OpenMode.ForWrite)
                                 ' Every attribute is blanked first, so one the mapping does not
                                 ' reach ends up empty instead of keeping the block's default text.
-                                For Each attId As Object In br.AttributeCollection
-                                    Dim tmpAttObjId As ObjectId = If(attId Is Nothing, Nothing, DirectCast(attId, ObjectId))
-                                    Dim ar As AttributeReference = myTA.GetObject(tmpAttObjId, OpenMode.ForWrite)
+                                For Each attId As ObjectId In br.AttributeCollection
+                                    Dim ar As AttributeReference = myTA.GetObject(attId, OpenMode.ForWrite)
                                     ar.TextString = ""
                                 Next
                                 ' The style name goes to the attribute named by pStilAtt; an empty
@@ -251,7 +250,6 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                             Dim DestBlkAtt As String = tmpVal2Att.Split("|".ToCharArray)(1)
                                             Dim tmpVal1 As String
                                             tmpVal1 = GetValueFromPropertySetByName(SourcePropName, ArchDoor, myTA)
-                                            tmpVal1 = tmpVal1
                                             If IsNumeric(tmpVal1) Then
                                                 ' Numeric values are scaled by 100 before they reach
                                                 ' the attribute, e.g. a width of "1.25" is written
@@ -366,9 +364,8 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                 tmpSymbolID = BlockRefInsert(myTA, ms, pWindowBlockName, TORTERIOPntToP3D(PL.GetAnnPnt),
                                                       lyWindowBlock, New Scale3d(1.0, 1.0, 1.0), 0.0)
                                 Dim br As BlockReference = myTA.GetObject(tmpSymbolID, OpenMode.ForWrite)
-                                For Each attId As Object In br.AttributeCollection
-                                    Dim tmpAttObjId As ObjectId = If(attId Is Nothing, Nothing, DirectCast(attId, ObjectId))
-                                    Dim ar As AttributeReference = myTA.GetObject(tmpAttObjId, OpenMode.ForWrite)
+                                For Each attId As ObjectId In br.AttributeCollection
+                                    Dim ar As AttributeReference = myTA.GetObject(attId, OpenMode.ForWrite)
                                     ar.TextString = ""
                                 Next
                                 If Not pStilAtt = String.Empty Then
@@ -382,7 +379,6 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                             Dim DestBlkAtt As String = tmpVal2Att.Split("|".ToCharArray)(1)
                                             Dim tmpVal1 As String
                                             tmpVal1 = GetValueFromPropertySetByName(SourcePropName, tmpArchOpening, myTA)
-                                            tmpVal1 = tmpVal1
                                             If IsNumeric(tmpVal1) Then
                                                 tmpVal1 = (tmpVal1 * 100).ToString
                                             End If
@@ -630,20 +626,14 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
     ''' </summary>
     Public Shared Function GetValueFromPropertySetByName(PropertyName As String, dbobj As DBObject, ta As Transaction) As String
         ' Loop through all property sets attached to the object
-        Dim errorFlag As Boolean = False
         Dim propSetIds As ObjectIdCollection = AECPropData.PropertyDataServices.GetPropertySets(dbobj)
-        Dim db As Database = HostApplicationServices.WorkingDatabase
         For Each propSetId As ObjectId In propSetIds
             ' Open the property set
             Dim propSet As AECPropData.PropertySet = TryCast(ta.GetObject(propSetId, OpenMode.ForWrite, False, False), AECPropData.PropertySet)
             Try
                 Dim id As Integer = propSet.PropertyNameToId(PropertyName)
                 If propSet.IsWriteEnabled Then
-                    Dim value As String = propSet.GetAt(id).ToString
-                    ' Tidy up and return value
-                    Return value
-                Else
-                    errorFlag = True
+                    Return propSet.GetAt(id).ToString
                 End If
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 GetValueFromPropertySetByName = ""
@@ -687,13 +677,11 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
     ''' Z is always 0.
     ''' </summary>
     Public Function TORTERIOPntToP3D(TORTERIOPnt As TORTERIOPoint) As Point3d
-        Dim tmpPnt As Point3d = New Point3d(TORTERIOPnt.x, TORTERIOPnt.y, 0)
-        Return tmpPnt
+        Return New Point3d(TORTERIOPnt.X, TORTERIOPnt.Y, 0)
     End Function
 
     Public Function TORTERIOPntToP2D(TORTERIOPnt As TORTERIOPoint) As Point2d
-        Dim tmpPnt As Point2d = New Point2d(TORTERIOPnt.x, TORTERIOPnt.y)
-        Return tmpPnt
+        Return New Point2d(TORTERIOPnt.X, TORTERIOPnt.Y)
     End Function
 
 
