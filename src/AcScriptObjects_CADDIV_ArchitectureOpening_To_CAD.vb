@@ -111,10 +111,10 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                 ' Reads ProductName under the running product's registry key. A missing key ends
                 ' in the Catch, and a missing value reads as "". Either way the default list is
                 ' kept.
-                Dim tmpProductPath As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" + tmpMachineRegistryProductRootKey, "ProductName", "").ToString
+                Dim tmpProductName As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" + tmpMachineRegistryProductRootKey, "ProductName", "").ToString
                 ' An empty result marks the required base software as present, based on product
                 ' names containing " MEP " or " ARCH" in upper case.
-                If tmpProductPath.ToUpper.Contains(" MEP ") OrElse tmpProductPath.ToUpper.Contains(" ARCH") Then
+                If tmpProductName.ToUpper.Contains(" MEP ") OrElse tmpProductName.ToUpper.Contains(" ARCH") Then
                     tmpResult = ""
                 End If
             Catch ex As Exception
@@ -185,7 +185,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                         If TypeOf ent Is AECArch.Door Then
                             Dim ArchDoor As AECArch.Door = ent
                             Dim ArchDoorStyle As AECArch.DoorStyle = myTA.GetObject(ArchDoor.StyleId, OpenMode.ForRead)
-                            Dim Door As New Polyline
+                            Dim DoorPoly As New Polyline
 
                             ' The corners come from the start and end points and offsets of
                             ' pDoorWidth along X, turned a quarter turn either side of the
@@ -208,14 +208,14 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                             ' so the polyline runs Points(3), 2, 1, 0. Closed supplies the last
                             ' edge, which is why the repeated first corner, Points(4), is not
                             ' added here.
-                            Door.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(0)), 0, 0, 0)
-                            Door.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(1)), 0, 0, 0)
-                            Door.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(2)), 0, 0, 0)
-                            Door.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(3)), 0, 0, 0)
-                            Door.Closed = True
-                            Door.LayerId = lyDoorPoly
-                            ms.AppendEntity(Door)
-                            myTA.AddNewlyCreatedDBObject(Door, True)
+                            DoorPoly.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(0)), 0, 0, 0)
+                            DoorPoly.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(1)), 0, 0, 0)
+                            DoorPoly.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(2)), 0, 0, 0)
+                            DoorPoly.AddVertexAt(0, TORTERIOPntToP2D(PL.Points(3)), 0, 0, 0)
+                            DoorPoly.Closed = True
+                            DoorPoly.LayerId = lyDoorPoly
+                            ms.AppendEntity(DoorPoly)
+                            myTA.AddNewlyCreatedDBObject(DoorPoly, True)
 
                             ' Block
                             Dim blockId As ObjectId = CBoxToolsCAD.getBlockDefByBlockName(pDoorBlockName, True, True, AcadDoc.Database, myTA)
@@ -281,12 +281,12 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                             ' rotation π/2 gives 90°, which lies in (45, 225), so
                                             ' flipState is True and Winkel becomes (π/2 + π) mod
                                             ' 2π = 1.5π.
-                                            Dim viewAngelDeg As Double = 57.29577951308232 * CType(tmpObj, BlockReference).Rotation
+                                            Dim viewAngleDeg As Double = 57.29577951308232 * CType(tmpObj, BlockReference).Rotation
                                             Dim flipState As Boolean = False
-                                            If viewAngelDeg > 45 AndAlso viewAngelDeg < 225 Then
+                                            If viewAngleDeg > 45 AndAlso viewAngleDeg < 225 Then
                                                 flipState = True
                                             End If
-                                            If viewAngelDeg > 179 AndAlso viewAngelDeg < 181 Then
+                                            If viewAngleDeg > 179 AndAlso viewAngleDeg < 181 Then
                                                 Debug.Print("")
                                             End If
                                             Dim dynBlkRefPropColl As DynamicBlockReferencePropertyCollection = br.DynamicBlockReferencePropertyCollection
@@ -294,7 +294,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                                 Dim lname As String = dynBlkRefProp.PropertyName
                                                 Select Case lname
                                                     Case "Winkel"
-                                                        dynBlkRefProp.Value = (((viewAngelDeg / 180) * Math.PI) + If(flipState, Math.PI, 0)) Mod (2 * Math.PI)
+                                                        dynBlkRefProp.Value = (((viewAngleDeg / 180) * Math.PI) + If(flipState, Math.PI, 0)) Mod (2 * Math.PI)
                                                 End Select
                                             Next
                                             ' Second pass, so every "Winkel" value is written
@@ -398,15 +398,15 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                             ' test. Example: rotation 0 gives 180°, flipState
                                             ' True, Winkel (π + π) mod 2π = 0; rotation π/2 gives
                                             ' 270°, no flip, Winkel 1.5π.
-                                            Dim viewAngelDeg As Double = (57.29577951308232 * CType(tmpObj, BlockReference).Rotation + 180) Mod 360
+                                            Dim viewAngleDeg As Double = (57.29577951308232 * CType(tmpObj, BlockReference).Rotation + 180) Mod 360
                                             Dim flipState As Boolean = False
-                                            If viewAngelDeg > 45 AndAlso viewAngelDeg < 225 Then
+                                            If viewAngleDeg > 45 AndAlso viewAngleDeg < 225 Then
                                                 flipState = True
                                             End If
-                                            If viewAngelDeg > 179 AndAlso viewAngelDeg < 181 Then
+                                            If viewAngleDeg > 179 AndAlso viewAngleDeg < 181 Then
                                                 Debug.Print("")
                                             End If
-                                            If viewAngelDeg > 88 AndAlso viewAngelDeg < 92 Then
+                                            If viewAngleDeg > 88 AndAlso viewAngleDeg < 92 Then
                                                 flipState = True
                                             End If
                                             Dim dynBlkRefPropColl As DynamicBlockReferencePropertyCollection = br.DynamicBlockReferencePropertyCollection
@@ -414,7 +414,7 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
                                                 Dim lname As String = dynBlkRefProp.PropertyName
                                                 Select Case lname
                                                     Case "Winkel"
-                                                        dynBlkRefProp.Value = (((viewAngelDeg / 180) * Math.PI) + If(flipState, Math.PI, 0)) Mod (2 * Math.PI)
+                                                        dynBlkRefProp.Value = (((viewAngleDeg / 180) * Math.PI) + If(flipState, Math.PI, 0)) Mod (2 * Math.PI)
                                                 End Select
                                             Next
                                             For Each dynBlkRefProp As DynamicBlockReferenceProperty In dynBlkRefPropColl
@@ -669,8 +669,8 @@ Imports AECPropData = Autodesk.Aec.PropertyData.DatabaseServices
         Return New TORTERIOPoint(P3D.X, P3D.Y)
     End Function
 
-    Public Function P3D2TORTERIOPnt(P3D As Point2d) As TORTERIOPoint
-        Return New TORTERIOPoint(P3D.X, P3D.Y)
+    Public Function P3D2TORTERIOPnt(P2D As Point2d) As TORTERIOPoint
+        Return New TORTERIOPoint(P2D.X, P2D.Y)
     End Function
 
     ''' <summary>
