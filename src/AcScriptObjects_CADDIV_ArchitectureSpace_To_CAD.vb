@@ -201,7 +201,7 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                         ' coordinates.
                         RaumPoly.TransformBy(Raum.Ecs)
 
-                        BTR_MS.AppendEntity(CType(RaumPoly, Autodesk.AutoCAD.DatabaseServices.Entity))
+                        BTR_MS.AppendEntity(RaumPoly)
                         AcTA.AddNewlyCreatedDBObject(RaumPoly, True)
                     Next
 
@@ -222,7 +222,6 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                         ' When no point is found, the result is Nothing and no label is placed for
                         ' this space.
                         Dim pInSchriftAP As TORTERIOPoint = TORTERIOMath.GetPolygonAnnpoint(Polyg, Nothing)
-                        pInSchriftAP = pInSchriftAP
 
                         If Not pInSchriftAP Is Nothing Then
                             'Insert Roombubble Block
@@ -232,9 +231,8 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
 
                                 ' All attributes are blanked first, so any attribute not listed in
                                 ' Val2Att ends up empty instead of keeping its definition default.
-                                For Each _id As Object In RoomBlock.AttributeCollection
+                                For Each attInstRefId As ObjectId In RoomBlock.AttributeCollection
 
-                                    Dim attInstRefId As ObjectId = CType(_id, ObjectId)
                                     Dim attInstRef As AttributeReference = CType(AcTA.GetObject(attInstRefId, OpenMode.ForWrite), AttributeReference)
                                     attInstRef.TextString = ""
 
@@ -249,7 +247,6 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                                             Dim AttName As String = Val2Att.Split("|".ToCharArray)(1)
                                             ' In this mode values are read from the space itself.
                                             Dim EntPropVal As String = GetValueFromPropertySetByName(PropertyName, Raum, AcTA)
-                                            EntPropVal = EntPropVal
                                             TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(AcTA, RoomBlock.AttributeCollection, AttName, EntPropVal, False, False)
                                         End If
                                     Next
@@ -273,7 +270,6 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                                 Dim anchor As Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity = _
                                     CType(AcTA.GetObject(Raum.AnchorId, OpenMode.ForWrite), Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity)
                                 Dim anchTarg As Autodesk.AutoCAD.DatabaseServices.Entity = CType(AcTA.GetObject(anchor.ReferencedEntityId, OpenMode.ForWrite, False, True), Autodesk.AutoCAD.DatabaseServices.Entity)
-                                anchTarg = anchTarg
 
 
                                 Dim mvBlockDef As MultiViewBlockDefinition = CType(AcTA.GetObject(Raum.StyleId, OpenMode.ForRead), MultiViewBlockDefinition)
@@ -310,9 +306,8 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                                         End If
 
 
-                                        For Each _id As Object In RoomBlock.AttributeCollection
+                                        For Each attInstRefId As ObjectId In RoomBlock.AttributeCollection
 
-                                            Dim attInstRefId As ObjectId = CType(_id, ObjectId)
                                             Dim attInstRef As AttributeReference = CType(AcTA.GetObject(attInstRefId, OpenMode.ForWrite), AttributeReference)
                                             attInstRef.TextString = ""
 
@@ -337,7 +332,6 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                                                         ' for example "41.20m".
                                                         EntPropVal = CType(EntPropVal, Double).ToString("0.00") & "m"
                                                     End If
-                                                    EntPropVal = EntPropVal
                                                     TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(AcTA, RoomBlock.AttributeCollection, AttName, EntPropVal, False, False)
                                                 End If
                                             Next
@@ -456,9 +450,7 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
     ''' Sets without that name are skipped, and "" is returned when none has it.
     ''' </summary>
     Public Shared Function GetValueFromPropertySetByName(ByVal PropertyName As String, ByVal dbobj As DBObject, ByVal ta As Transaction) As String
-        Dim breaker As Boolean = False
-        For Each objProp In PropertyDataServices.GetPropertySets(dbobj)
-            Dim IdPropertySet As ObjectId = CType(objProp, ObjectId)
+        For Each IdPropertySet As ObjectId In PropertyDataServices.GetPropertySets(dbobj)
             Dim PropertySetInstance As PropertySet = TryCast(ta.GetObject(IdPropertySet, OpenMode.ForWrite, False, False), PropertySet)
             Try
                 ' Throws an AutoCAD runtime exception when this set has no such property. The
@@ -467,8 +459,6 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                 ' A set that is not open for write is skipped without reading it.
                 If PropertySetInstance.IsWriteEnabled = True Then
                     Return PropertySetInstance.GetAt(propId).ToString
-                Else
-                    breaker = True
                 End If
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 GetValueFromPropertySetByName = ""
