@@ -261,18 +261,18 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                 ElseIf TypeOf ent Is Autodesk.Aec.DatabaseServices.MultiViewBlockReference Then
 
                     If pGenBlockFromMVBlock Then
-                        Dim Raum As Autodesk.Aec.DatabaseServices.MultiViewBlockReference = CType(ent, Autodesk.Aec.DatabaseServices.MultiViewBlockReference)
+                        Dim RaumTag As Autodesk.Aec.DatabaseServices.MultiViewBlockReference = CType(ent, Autodesk.Aec.DatabaseServices.MultiViewBlockReference)
 
                         ' Only tags anchored through an extended tag anchor are converted. Others
                         ' stay in the drawing unchanged.
-                        If Raum.AnchorId.IsValid Then
-                            If TypeOf AcTA.GetObject(Raum.AnchorId, OpenMode.ForWrite) Is Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity Then
+                        If RaumTag.AnchorId.IsValid Then
+                            If TypeOf AcTA.GetObject(RaumTag.AnchorId, OpenMode.ForWrite) Is Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity Then
                                 Dim anchor As Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity = _
-                                    CType(AcTA.GetObject(Raum.AnchorId, OpenMode.ForWrite), Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity)
+                                    CType(AcTA.GetObject(RaumTag.AnchorId, OpenMode.ForWrite), Autodesk.Aec.PropertyData.DatabaseServices.AnchorExtendedTagToEntity)
                                 Dim anchTarg As Autodesk.AutoCAD.DatabaseServices.Entity = CType(AcTA.GetObject(anchor.ReferencedEntityId, OpenMode.ForWrite, False, True), Autodesk.AutoCAD.DatabaseServices.Entity)
 
 
-                                Dim mvBlockDef As MultiViewBlockDefinition = CType(AcTA.GetObject(Raum.StyleId, OpenMode.ForRead), MultiViewBlockDefinition)
+                                Dim mvBlockDef As MultiViewBlockDefinition = CType(AcTA.GetObject(RaumTag.StyleId, OpenMode.ForRead), MultiViewBlockDefinition)
 
                                 ' Only tags whose multi-view block definition is named "RAUM"
                                 ' (case-insensitive) are replaced.
@@ -281,7 +281,7 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
                                     If CBoxToolsCAD.getBlockDefByBlockName(pBlockName, True, True, AcadDoc.Database, AcTA).IsValid Then
 
                                         ' The label takes the tag's insertion point and rotation.
-                                        Dim RoomBlock As BlockReference = CType(AcTA.GetObject(TORTERIOAcadConn.TORTERIOAcTools.BlockRefInsert(AcTA, BTR_MS, pBlockName, Raum.StartPoint, BlockLayer, New Scale3d(1.0, 1.0, 1.0), Raum.Rotation, True, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Error), OpenMode.ForWrite), BlockReference)
+                                        Dim RoomBlock As BlockReference = CType(AcTA.GetObject(TORTERIOAcadConn.TORTERIOAcTools.BlockRefInsert(AcTA, BTR_MS, pBlockName, RaumTag.StartPoint, BlockLayer, New Scale3d(1.0, 1.0, 1.0), RaumTag.Rotation, True, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Error), OpenMode.ForWrite), BlockReference)
                                         If RoomBlock.IsDynamicBlock Then
 
                                             Dim propertyCollection As DynamicBlockReferencePropertyCollection = RoomBlock.DynamicBlockReferencePropertyCollection
@@ -339,7 +339,7 @@ Public Class AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD
 
 
                                         ' The tag is erased only once its label is placed.
-                                        Raum.Erase()
+                                        RaumTag.Erase()
 
                                     Else
                                         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Blockdefinition nicht verfügbar(" & pBlockName & ")", "AcScriptObjects_CADDIV_ArchitectureSpace_To_CAD", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Error, False, Nothing)
