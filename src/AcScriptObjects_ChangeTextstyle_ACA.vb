@@ -65,9 +65,9 @@ Imports Autodesk.Aec.DatabaseServices
         'MEP or Arch installiert => das ACA Script sollte gehen
         Dim sRootKeyACad As String = HostApplicationServices.Current.MachineRegistryProductRootKey
         ' Any exception while reading the product name leaves the default text in place.
-        Dim strACADVer As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & sRootKeyACad, "ProductName", "").ToString
+        Dim strProductName As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & sRootKeyACad, "ProductName", "").ToString
         ' The leading spaces tie the match to word starts, and ToUpper makes it case-insensitive.
-        If strACADVer.ToUpper.Contains(" MEP ") OrElse strACADVer.ToUpper.Contains(" ARCH") Then
+        If strProductName.ToUpper.Contains(" MEP ") OrElse strProductName.ToUpper.Contains(" ARCH") Then
           'MEP oder Arch installiert
           strRetVal = "" ' no acs neccessary
         End If
@@ -206,10 +206,10 @@ Imports Autodesk.Aec.DatabaseServices
   ''' changes nothing more.
   ''' </summary>
   Public Sub ChangeElementsByBTR(ByVal btr As BlockTableRecord, ByVal ttrAct As Transaction, ByVal oldTextStyleID As ObjectId, ByVal newTextStyleID As ObjectId)
-    For Each bt As ObjectId In btr
+    For Each entId As ObjectId In btr
       ' Every entity is opened for write, even when it is left as is; forceOpenOnLockedLayer True
       ' lets entities on locked layers be changed instead of failing.
-      Dim ent As Entity = ttrAct.GetObject(bt, OpenMode.ForWrite, False, True)
+      Dim ent As Entity = ttrAct.GetObject(entId, OpenMode.ForWrite, False, True)
       If TypeOf ent Is DBText Then
         ' DbText-Objekte nur Textobjekte
         Dim DBTextElem As DBText = ent
