@@ -113,7 +113,6 @@ Module mMath
     Dim RVec As Point3d = New Point3d(Double.MaxValue, Double.MaxValue, Double.MaxValue)
     Dim t, s, sa, ta As Double
     Dim uys As Boolean = False, uxs As Boolean = False
-    Dim IsIn As Boolean = False
     ' Solving through X needs a first line that is not near-vertical; otherwise uxs switches to
     ' solving through Y.
     If Math.Abs(g12.X - g11.X) > 0.001 Then
@@ -143,7 +142,7 @@ Module mMath
       uys = True
     End If
 
-    Dim dist1, dist2 As Double
+    Dim xS, yS As Double
     Dim distc1, distc2 As Double
     Dim distatc1, distatc2 As Double
     distc1 = GetDist2d(g12, g11)
@@ -155,10 +154,9 @@ Module mMath
     If ((distatc1 >= -0.01 AndAlso distatc1 <= distc1 + 0.01) OrElse Ext1) AndAlso ((distatc2 >= -0.01 AndAlso distatc2 <= distc2 + 0.01) OrElse Ext2) AndAlso Not uys Then
       '-------------------------------
       '-----Schnittpunkt berechnen----
-      dist1 = g11.X + (g12.X - g11.X) * t
-      dist2 = g11.Y + (g12.Y - g11.Y) * t
-      RVec = New Point3d(dist1, dist2, 0)
-      IsIn = True
+      xS = g11.X + (g12.X - g11.X) * t
+      yS = g11.Y + (g12.Y - g11.Y) * t
+      RVec = New Point3d(xS, yS, 0)
     End If
     Return RVec
   End Function
@@ -227,7 +225,7 @@ Module mMath
 
   Public Function PointInOnArea(ByVal tPoint As Point3d, ByVal Vertizes As Point3dCollection) As Boolean
     ' prüft ob Punkt innerhalb oder auf der Umrandung liegt
-    Return IIf(PointInArea(tPoint, Vertizes) OrElse PointOnArea(Vertizes, tPoint), True, False)
+    Return PointInArea(tPoint, Vertizes) OrElse PointOnArea(Vertizes, tPoint)
   End Function
 
   ''' <summary>
@@ -341,8 +339,7 @@ Module mMath
   ''' Point at distance d from P in direction w radians: (0,0), w 0, d 1 gives (1,0).
   ''' </summary>
   Public Function Polarpoint(ByVal P As Point3d, ByVal w As Double, ByVal d As Double) As Point3d
-    Dim Px As Point3d = New Point3d(P.X + (Math.Cos(w) * d), P.Y + (Math.Sin(w) * d), 0)
-    Return Px
+    Return New Point3d(P.X + (Math.Cos(w) * d), P.Y + (Math.Sin(w) * d), 0)
   End Function
 
   ''' <summary>
@@ -403,7 +400,6 @@ Module mMath
   ''' Compares only X and Y; Z is ignored.
   ''' </summary>
   Public Function CmpPoint(ByVal Pnt1 As Point3d, ByVal Pnt2 As Point3d) As Boolean
-    Dim t3 As Double = MathTolerance
     Return GetDist2d(Pnt1, Pnt2) < MathTolerance
   End Function
 
